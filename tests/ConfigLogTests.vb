@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Public Class ConfigLogTests
 
     <Fact>
@@ -57,16 +55,16 @@ Public Class ConfigLogTests
         LogApp.LocalLog(second)
         Assert.EndsWith("ClassiFT.log", log.LogFile())
         Dim lines As String() = File.ReadAllLines(log.LogFile())
-        Assert.Contains(lines, Function(l) Regex.IsMatch(l, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\|" & first & "$"))
+        Assert.Contains(lines, Function(l) Text.RegularExpressions.Regex.IsMatch(l, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\|" & first & "$"))
         Assert.Contains(lines, Function(l) l.EndsWith("|" & second))
 
         Dim output As New StringWriter
-        Dim console As TextWriter = System.Console.Out
-        System.Console.SetOut(output)
+        Dim original As TextWriter = Console.Out
+        Console.SetOut(output)
         Try
             log.DumpLog(New StreamReader(log.LogFile()))
         Finally
-            System.Console.SetOut(console)
+            Console.SetOut(original)
         End Try
         Assert.Contains(first, output.ToString())
     End Sub
@@ -75,12 +73,14 @@ Public Class ConfigLogTests
     Sub LogRenamesItsFileAboveFiveMillionBytes()
         Dim log As New LogApp
         Dim folder As String = Path.GetDirectoryName(log.LogFile())
+        Dim earlier As String() = Directory.GetFiles(folder, "*_ClassiFT.log")
         File.WriteAllText(log.LogFile(), New String("x"c, 5000001))
         Dim message As String = Unique("after rotation")
         log.Log(message)
-        Dim rotated As String() = Directory.GetFiles(folder, "*_ClassiFT.log").Where(Function(f) New FileInfo(f).Length > 5000000).ToArray()
+        Dim rotated As String() = Directory.GetFiles(folder, "*_ClassiFT.log").Except(earlier).ToArray()
         Assert.Single(rotated)
         Assert.Matches("/\d{14}_ClassiFT\.log$", rotated(0))
+        Assert.True(New FileInfo(rotated(0)).Length > 5000000)
         Assert.True(New FileInfo(log.LogFile()).Length < 5000000)
         Assert.Contains("|" & message, File.ReadAllText(log.LogFile()))
         File.Delete(rotated(0))
