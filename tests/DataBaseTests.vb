@@ -24,7 +24,7 @@ Public Class DataBaseTests
         Dim db As New DataBase("db2")
         Dim subject As String = "Subject: DataBase/FillTable: ERRORE CONNESSIONE"
         Dim before As Integer = Mails(subject).Length
-        Assert.Equal(-1, db.ExecuteNonQuery("DELETE FROM sendmail"))
+        Assert.Equal(-1, db.ExecuteNonQuery("DO 1"))
         Assert.Equal(-1, db.ExecuteScalar("SELECT 1"))
         Assert.False(db.ExecuteReader("SELECT 1"))
         Dim table As DataTable = db.FillTable("SELECT 1")
