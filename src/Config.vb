@@ -29,11 +29,12 @@ Public Class Config
 
         DSoptions = New DataSet("Config")
         ' A missing file is not an error. An empty ConfigValue table is built so that GetOption
-        ' and SetOption still find their table.
+        ' and SetOption still find their table, also when the file was stored with no options.
         If File.Exists(mConfigFileName) Then
             ' Caricamento del file di configurazione
             DSoptions.ReadXml(mConfigFileName)
-        Else
+        End If
+        If DSoptions.Tables("ConfigValue") Is Nothing Then
             ' impostazione predefinita:
             Dim mes As String = "ClassiFT Config" + mConfigFileName + " inesistente..."
             Console.WriteLine(mes)

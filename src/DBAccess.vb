@@ -109,10 +109,12 @@ Public Class DbAccess
         ' Chiusura della connessione al database 
         Try
             ' The decision rests on the tracked connState, not on oConn.State. A successful close
-            ' also disposes oConn.
+            ' also disposes oConn, which clears its connection string; it is set again so that
+            ' a later Open can reuse oConn.
             If (connState = ConnectionState.Open) Then
                 oConn.Close()
                 oConn.Dispose()
+                oConn.ConnectionString = sConn
                 connState = ConnectionState.Closed
                 If bDebug Then MyLogs.Log("DataBase: CloseDatabase zenderogroup")
             Else

@@ -124,12 +124,12 @@ Public Class LogApp
                 Thread.Sleep(10)
                 m_logfilebackup = ex.Message
             End Try
-            ' After 100 failures the message goes to the console, and ReadKey blocks the calling
-            ' thread until a key is pressed.
+            ' After 100 failures the message goes to the console. Only where a user is at the
+            ' console does ReadKey block the calling thread until a key is pressed.
             If counter > 99 Then
                 Console.WriteLine(logMessage)
                 Console.WriteLine(m_logfilebackup)
-                Console.ReadKey()
+                If Environment.UserInteractive AndAlso Not Console.IsInputRedirected Then Console.ReadKey()
                 Exit Sub
             End If
         Loop

@@ -331,7 +331,7 @@ Public Class Sendmail
             strOggetto = DbSafe(strOggetto)
             ' mail_date is a fixed-width yyyyMMddHHmmss string. The day window is today's date
             ' followed by 000000 and by 235959, and string order matches time order.
-            strSQL = "SELECT * FROM sendmail WHERE (mail_date >= '" & strData & "000000' AND mail_date <= " & strData & "235959 ) "
+            strSQL = "SELECT * FROM sendmail WHERE (mail_date >= '" & strData & "000000' AND mail_date <= '" & strData & "235959' ) "
             ' Only the text is compared; the same text with another subject or recipient still
             ' counts as already queued.
             strSQL &= "AND mail_text = '" & strMessaggio & "' "
@@ -425,7 +425,7 @@ Public Class Sendmail
             strDataOra = DataOraGiorno()
             strMessaggio = DbSafe(strMessaggio)
             strOggetto = DbSafe(strOggetto)
-            strSQL = "SELECT * FROM sendmail WHERE (mail_date >= '" & strData & "000000' AND mail_date <= " & strData & "235959 ) "
+            strSQL = "SELECT * FROM sendmail WHERE (mail_date >= '" & strData & "000000' AND mail_date <= '" & strData & "235959' ) "
             strSQL &= "AND mail_text = '" & strMessaggio & "' "
 
             If MyDb.ExecuteScalar(strSQL) > 0 Then

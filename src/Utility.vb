@@ -95,10 +95,10 @@ Public Class Utility
             End If
         Next
 
-        strNorm.Replace("..", ".")
-        strNorm.Replace("\\", "\")
-        strNorm.Replace("  ", " ")
-        strNorm.Replace("__", "_")
+        strNorm = strNorm.Replace("..", ".")
+        strNorm = strNorm.Replace("\\", "\")
+        strNorm = strNorm.Replace("  ", " ")
+        strNorm = strNorm.Replace("__", "_")
 
         Return strNorm.ToLower
     End Function
@@ -117,8 +117,8 @@ Public Class Utility
 
         'Appiattisco ed estraggo solo il nome file senza path
         strFile = UCase(strFile)
-        strFile.Replace("..", ".")
-        strFile.Replace("  ", " ")
+        strFile = strFile.Replace("..", ".")
+        strFile = strFile.Replace("  ", " ")
         ' Path methods throw ArgumentException on characters invalid in a path, and nothing here
         ' catches it.
         strExt = Path.GetExtension(strFile)
@@ -136,7 +136,7 @@ Public Class Utility
             End If
         Next
 
-        strNorm.Replace("__", "_")
+        strNorm = strNorm.Replace("__", "_")
         strNorm = strNorm & strExt
 
         Return strNorm.ToLower
@@ -292,9 +292,10 @@ Public Class Utility
     ''' Ritorna la data giorno nel formato AAAAMMGG
     ''' </summary>
     Public Shared Function DataGiorno() As String
-        Dim strOutput As String = Date.Now.Year.ToString.PadLeft(4, "0")
-        strOutput &= Date.Now.Month.ToString.PadLeft(2, "0")
-        strOutput &= Date.Now.Day.ToString.PadLeft(2, "0")
+        Dim dataOra As DateTime = Date.Now
+        Dim strOutput As String = dataOra.Year.ToString.PadLeft(4, "0")
+        strOutput &= dataOra.Month.ToString.PadLeft(2, "0")
+        strOutput &= dataOra.Day.ToString.PadLeft(2, "0")
 
         Return strOutput
 
@@ -308,12 +309,13 @@ Public Class Utility
         ' Local time on a 24-hour clock, always 14 digits; single values are padded, so month 3
         ' becomes "03". mail_date, mail_send, FormatDataOra and the day window in Send rely on
         ' that width.
-        Dim strOutput As String = Date.Now.Year.ToString.PadLeft(4, "0")
-        strOutput &= Date.Now.Month.ToString.PadLeft(2, "0")
-        strOutput &= Date.Now.Day.ToString.PadLeft(2, "0")
-        strOutput &= Date.Now.Hour.ToString.PadLeft(2, "0")
-        strOutput &= Date.Now.Minute.ToString.PadLeft(2, "0")
-        strOutput &= Date.Now.Second.ToString.PadLeft(2, "0")
+        Dim dataOra As DateTime = Date.Now
+        Dim strOutput As String = dataOra.Year.ToString.PadLeft(4, "0")
+        strOutput &= dataOra.Month.ToString.PadLeft(2, "0")
+        strOutput &= dataOra.Day.ToString.PadLeft(2, "0")
+        strOutput &= dataOra.Hour.ToString.PadLeft(2, "0")
+        strOutput &= dataOra.Minute.ToString.PadLeft(2, "0")
+        strOutput &= dataOra.Second.ToString.PadLeft(2, "0")
 
         Return strOutput
 

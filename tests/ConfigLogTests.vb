@@ -6,6 +6,9 @@ Public Class ConfigLogTests
         Dim conf As New Config
         conf.Initialize(path)
         Assert.Equal("", conf.GetOption("Db1"))
+        conf.Store()
+        conf.Initialize(path)
+        Assert.Equal("", conf.GetOption("Db1"))
         conf.SetOption("Db1", "first")
         conf.SetOption("Db1", "second")
         conf.Store()
