@@ -88,12 +88,11 @@ Public Class Config
     End Function
     Public Sub SetOption(OptionName As String, OptionValue As String)
     ' Imposta una chiave spica OptionName e relativo valore  OptionValue
-        Dim firstTable As DataView = New DataView()
-        firstTable = DSoptions.Tables("ConfigValue").DefaultView
-        firstTable.RowFilter = "name='" + OptionName + "'"
+        Dim theDataView As DataView = DSoptions.Tables("ConfigValue").DefaultView
+        theDataView.RowFilter = "name='" + OptionName + "'"
         ' An existing name is updated in place. An unknown name gets a new row appended.
-        If firstTable.Count > 0 Then
-            firstTable(0)("value") = OptionValue
+        If theDataView.Count > 0 Then
+            theDataView(0)("value") = OptionValue
         Else
             Dim rowOption As DataRow = DSoptions.Tables("ConfigValue").NewRow()
             rowOption("name") = OptionName
@@ -127,12 +126,12 @@ Public Class Config
         ' For example, " 42 " gives 42 and "4.2" gives 0.
         result = GetOption(OptionName).Trim
         If String.IsNullOrEmpty(result) Then
-            Return Int32.Parse("0")
+            Return 0
         Else
             Try
                 InResult = Int32.Parse(result)
             Catch ex As Exception
-                InResult = Int32.Parse("0")
+                InResult = 0
             End Try
             Return InResult
         End If
@@ -147,12 +146,12 @@ Public Class Config
         ' kept.
         result = GetOption(OptionName).Trim
         If String.IsNullOrEmpty(result) Then
-            Return Int64.Parse("0")
+            Return 0
         Else
             Try
                 InResult = Int64.Parse(result)
             Catch ex As Exception
-                InResult = Int64.Parse("0")
+                InResult = 0
             End Try
             Return InResult
         End If
