@@ -94,10 +94,10 @@ Public Class LogApp
             ' next append starts a fresh file.
             If (size > 5000000) Then
                 Thread.Sleep(10)
-                smgerror = Path.GetDirectoryName(strLog.ToString)
-                smgerror = smgerror + Path.DirectorySeparatorChar.ToString + sDateFile.ToString
-                smgerror = smgerror + "_" + Path.GetFileName(strLog.ToString)
-                File.Move(strLog.ToString, smgerror)
+                m_logfilebackup = Path.GetDirectoryName(strLog.ToString)
+                m_logfilebackup = m_logfilebackup + Path.DirectorySeparatorChar.ToString + sDateFile.ToString
+                m_logfilebackup = m_logfilebackup + "_" + Path.GetFileName(strLog.ToString)
+                File.Move(strLog.ToString, m_logfilebackup)
             End If
         Catch ex As Exception
             smgerror = "Log Files " + strLog.ToString + " " + logMessage
@@ -122,13 +122,13 @@ Public Class LogApp
                 Exit Sub
             Catch ex As Exception
                 Thread.Sleep(10)
-                m_logfilebackup = ex.Message
+                smgerror = ex.Message
             End Try
             ' After 100 failures the message goes to the console. Only where a user is at the
             ' console does ReadKey block the calling thread until a key is pressed.
             If counter > 99 Then
                 Console.WriteLine(logMessage)
-                Console.WriteLine(m_logfilebackup)
+                Console.WriteLine(smgerror)
                 If Environment.UserInteractive AndAlso Not Console.IsInputRedirected Then Console.ReadKey()
                 Exit Sub
             End If
