@@ -77,18 +77,18 @@ Public Class Utility
     ''' </summary>
     Public Shared Function NormFilePath(ByVal strFilePath As String) As String
         Dim strNorm As String = ""
-        Dim i As Integer = 0
-        Dim intAsc As Integer
+        Dim intAsc As Integer = 0
+        Dim i As Integer
         Dim strChar As String
 
         strFilePath = UCase(strFilePath)
 
         'Normalizzazione della path annullando i caratteri non alfanumerici + alcuni caratteri speciali
-        For intAsc = 1 To strFilePath.Length
-            strChar = Mid(strFilePath, intAsc, 1)
-            i = Asc(Mid(strFilePath, intAsc, 1))
+        For i = 1 To strFilePath.Length
+            strChar = Mid(strFilePath, i, 1)
+            intAsc = Asc(Mid(strFilePath, i, 1))
 
-            If (i > 47 And i < 58) Or (i > 64 And i < 91) Or strChar = "." Or strChar = "\" Or strChar = ":" Then
+            If (intAsc > 47 And intAsc < 58) Or (intAsc > 64 And intAsc < 91) Or strChar = "." Or strChar = "\" Or strChar = ":" Then
                 strNorm = strNorm & strChar
             Else
                 strNorm = strNorm & "_"
@@ -111,8 +111,8 @@ Public Class Utility
         'Versione più restrittiva del precedente
         Dim strNorm As String = ""
         Dim strExt As String
-        Dim i As Integer = 0
-        Dim intAsc As Integer
+        Dim intAsc As Integer = 0
+        Dim i As Integer
         Dim strChar As String
 
         'Appiattisco ed estraggo solo il nome file senza path
@@ -125,11 +125,11 @@ Public Class Utility
         strFile = Path.GetFileNameWithoutExtension(strFile)
 
         'Normalizzazione della path annullando i caratteri non alfanumerici + alcuni caratteri speciali
-        For intAsc = 1 To strFile.Length
-            strChar = Mid(strFile, intAsc, 1)
-            i = Asc(Mid(strFile, intAsc, 1))
+        For i = 1 To strFile.Length
+            strChar = Mid(strFile, i, 1)
+            intAsc = Asc(Mid(strFile, i, 1))
 
-            If (i > 47 And i < 58) Or (i > 64 And i < 91) Then
+            If (intAsc > 47 And intAsc < 58) Or (intAsc > 64 And intAsc < 91) Then
                 strNorm = strNorm & strChar
             Else
                 strNorm = strNorm & "_"
