@@ -137,7 +137,7 @@ Public Class DataBase
     ''' </summary>
     Public Function ExecuteNonQuery(strSql As String) As Integer
         ' Eseguo un comando DML che non restituisce valori. 
-        Dim m_cmd As New MySqlCommand
+        Dim m_cmd As MySqlCommand
         Dim rowsAffected As Integer
         ExecuteNonQuery = 0
         If bDebug Then MyLogs.Log("DataBase/ExecuteNonQuery: ExecuteNonQuery Sql=" + strSql)
@@ -194,7 +194,7 @@ Public Class DataBase
     ''' </summary>
     Public Function ExecuteReader(strSql As String) As Boolean
         ' Eseguo un comando DML che restituisce un valore 
-        Dim m_cmd As New MySqlCommand
+        Dim m_cmd As MySqlCommand
         Dim m_dataReader As MySqlDataReader
         ExecuteReader = False
         If bDebug Then MyLogs.Log("DataBase: ExecuteReader Sql=" + strSql)
@@ -231,7 +231,6 @@ Public Class DataBase
 
         If bDebug Then MyLogs.Log("DataBase: FillTable Sql=" + strSQL)
         Try
-            Dim m_cmd As MySqlCommand
             Dim dt As New DataTable
             Open()
             If connState <> ConnectionState.Open Then
@@ -240,7 +239,6 @@ Public Class DataBase
                 Sendmail.SendError(message, message + " " + SafeConnectionString())
                 Return New DataTable
             End If
-            m_cmd = New MySqlCommand(strSQL, m_conn)
             ' The adapter gets a connection that is already open, so Fill leaves it open
             ' afterwards.
             Dim dataadapter As New MySqlDataAdapter(strSQL, m_conn)

@@ -111,7 +111,7 @@ Public Class Sendmail
         Dim bDebug As Boolean = False
         Dim strSQL As String
         Dim MyDb As New DataBase("db1")
-        Dim DtMail As New DataTable
+        Dim DtMail As DataTable
 
         Dim strDataOra As String
         Dim strData As String
