@@ -53,7 +53,6 @@ Public Class LogApp
         Dim m_logfilebackup As String
         Dim smgerror As String
         Dim sDate As String
-        Dim number As Integer
         Dim sDateFile As String
         Dim size As Double
         Dim m_FileStream As FileStream
