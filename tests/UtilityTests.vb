@@ -2,8 +2,9 @@ Public Class UtilityTests
 
     <Fact>
     Sub TextHelpersCleanNamesAndStrings()
-        Assert.Equal("c:\my_docs\a_b.txt", Utility.NormFilePath("C:\My Docs\a-b.txt"))
-        Assert.Equal("report_1.pdf", Utility.NormFileName("C:\dir\Report 1.PDF"))
+        ' Doubled separators, dots and underscores are each cut to one.
+        Assert.Equal("c:\my_docs\a_b.txt", Utility.NormFilePath("C:\My  Docs\\a-b..txt"))
+        Assert.Equal("report_1.pdf", Utility.NormFileName("C:\dir\Report  -1..PDF"))
         Assert.Equal("aB9", Utility.NormalizzaAlfanumerici("a-B 9è"))
         Assert.Equal("abc", Utility.NormalizzaStringa("a b" & vbTab & "c"))
         Assert.True(Utility.IsNumeric("0123"))
